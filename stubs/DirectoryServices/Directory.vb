@@ -32,7 +32,8 @@ Friend Module Directory
 
     ' The entry whose dn an ADsPath ("LDAP://" followed by the dn) or a dn names.
     Friend Function Find(ByVal entries As List(Of List(Of String())), ByVal path As String) As List(Of String())
-        Dim entry = entries.Find(Function(e) String.Equals(e(0)(1), DnOf(path), StringComparison.OrdinalIgnoreCase))
+        Dim dn As String = DnOf(path)
+        Dim entry = entries.Find(Function(e) String.Equals(e(0)(1), dn, StringComparison.OrdinalIgnoreCase))
         If entry Is Nothing Then Throw New InvalidOperationException("There is no such object on the server.")
         Return entry
     End Function

@@ -46,7 +46,7 @@ Public Class DirectoryEntry
                 Case "ismember"
                     Return isMember
                 Case "members"
-                    Return group.Where(Function(a) String.Equals(a(0), "member", StringComparison.OrdinalIgnoreCase)).Select(Function(a) "LDAP://" & a(1)).ToList()
+                    Return Directory.Values(group, "member").Select(Function(v) "LDAP://" & CStr(v)).ToList()
                 Case "add"
                     If isMember Then Throw New InvalidOperationException("The object already exists.")
                     group.Add({"member", Directory.Find(entries, memberDn)(0)(1)})
