@@ -79,7 +79,7 @@ Module Module1
                     'Loop through all of the group names specified in the command line and peform the specified command for each
                     For i As Integer = 0 To GroupNames.Length - 1
 
-                        Dim b As DirectoryEntry = Nothing          'Declare the directoryentry object that will be used to manipulate the group membership
+                        Dim GroupDE As DirectoryEntry = Nothing          'Declare the directoryentry object that will be used to manipulate the group membership
 
                         Try
                             ' The same searcher is reused for every group, so only the filter
@@ -97,13 +97,13 @@ Module Module1
                                     ' stop the rest.
                                     GoTo AddRemMsg
                                 End If
-                                b = srGroup.GetDirectoryEntry()         'Group found, get the directory entry of the object and put this into b
+                                GroupDE = srGroup.GetDirectoryEntry()         'Group found, get the directory entry of the object and put this into GroupDE
                             Catch ex As Exception
                                 WriteToLog("Error encountered whilst trying to find group " & GroupNames(i) & " : " & ex.Message.Trim, True)
                                 GoTo AddRemMsg
                             End Try
 
-                            'Now begin processing manipulating group membership values - in all cases the variable 'b' is set to the directory entry of the group object and membership will be manipulated on this directory entry object
+                            'Now begin processing manipulating group membership values - in all cases the variable 'GroupDE' is set to the directory entry of the group object and membership will be manipulated on this directory entry object
                             If ActionType = "add" Then      'IF the specified action type was add, add the specified username to the group
 
                                 'Add user to group (member of is represented differently depending on whether the member is a primary group member or not).
@@ -112,17 +112,17 @@ Module Module1
                                     ' IsMember returns false. Primary group membership is held in
                                     ' the user's primaryGroupID rather than the group's member
                                     ' attribute, so IsMember alone does not report it.
-                                    If CBool(b.Invoke("IsMember", UserADSPath)) = True OrElse IsPrimaryGroup(b, UserPrimaryGroup) = True Then   'Check if the user is already a member of the group by calling the IsMember method. If this is true then the specified user is already a member of the group
+                                    If CBool(GroupDE.Invoke("IsMember", UserADSPath)) = True OrElse IsPrimaryGroup(GroupDE, UserPrimaryGroup) = True Then   'Check if the user is already a member of the group by calling the IsMember method. If this is true then the specified user is already a member of the group
                                         'User is already a member of the specified group, write this to the log
                                         WriteToLog(UsernameToAdd & " is already a member of the group " & GroupNames(i), True)
                                     Else                    'User is not already a member of the specified group (either directly or via the primaryGroupId), so add
-                                        b.Invoke("Add", UserADSPath)
+                                        GroupDE.Invoke("Add", UserADSPath)
                                         WriteToLog(UsernameToAdd & " added to " & GroupNames(i) & " successfully", True)
                                     End If
-                                    ' Closing and clearing b here means the Finally block does not
+                                    ' Closing and clearing GroupDE here means the Finally block does not
                                     ' close it a second time.
-                                    b.Close()
-                                    b = Nothing         'Make b null now that we've finished with it
+                                    GroupDE.Close()
+                                    GroupDE = Nothing         'Make GroupDE null now that we've finished with it
                                 Catch ex As Exception       'Catch any errors adding the user to the group
                                     ' Invoke goes through reflection, so errors from the directory
                                     ' arrive wrapped. The inner exception, when present, carries
@@ -141,16 +141,16 @@ Module Module1
                                     ' The primary group test comes before IsMember so that a user
                                     ' who belongs only through primaryGroupID gets the "cannot
                                     ' remove" message, not "not a member".
-                                    If IsPrimaryGroup(b, UserPrimaryGroup) = True Then  'Check if the specified group is the user's primary group IF so then the user cannot be removed from the group
+                                    If IsPrimaryGroup(GroupDE, UserPrimaryGroup) = True Then  'Check if the specified group is the user's primary group IF so then the user cannot be removed from the group
                                         WriteToLog("Cannot remove " & UsernameToAdd & " from " & GroupNames(i) & " because this is the user's primary group", True)
-                                    ElseIf CBool(b.Invoke("IsMember", UserADSPath)) = False Then    'Check if the user is not a member of the specified group. If this is the case then remooval is not necessary as the user is not already a member. If this is true then do not do anything
+                                    ElseIf CBool(GroupDE.Invoke("IsMember", UserADSPath)) = False Then    'Check if the user is not a member of the specified group. If this is the case then remooval is not necessary as the user is not already a member. If this is true then do not do anything
                                         WriteToLog(UsernameToAdd & " is not a member of the group " & GroupNames(i), True)
                                     Else                                    'In all other cases (typically user is a member via the member of attribute) then remove the user from the specified group
-                                        b.Invoke("Remove", UserADSPath)
+                                        GroupDE.Invoke("Remove", UserADSPath)
                                         WriteToLog(UsernameToAdd & " removed from " & GroupNames(i) & " successfully", True)
                                     End If
-                                    b.Close()
-                                    b = Nothing         'Make b null now that we've finished with it
+                                    GroupDE.Close()
+                                    GroupDE = Nothing         'Make GroupDE null now that we've finished with it
                                 Catch ex As Exception       'Catch any errors encountered whilst trying to remove the specified user from the group
                                     If ex.InnerException Is Nothing Then
                                         WriteToLog("Error removing " & UsernameToAdd & " from group " & GroupNames(i) & " : " & ex.Message.Trim, True)
@@ -173,7 +173,7 @@ Module Module1
                                     ' Members excludes accounts whose primaryGroupID points at
                                     ' this group, which is why the notes at startup and below
                                     ' mention primary groups. An empty group gives no iterations.
-                                    Dim Members As Object = b.Invoke("Members", Nothing)      'Get the member attribute - this returns an array containing the ADSPath to each member of the group
+                                    Dim Members As Object = GroupDE.Invoke("Members", Nothing)      'Get the member attribute - this returns an array containing the ADSPath to each member of the group
                                     Dim CurrentMemberUsername As String = String.Empty
                                     Dim AtLeastOneResult As Boolean = False
                                     For Each CurrentMember In Members
@@ -194,7 +194,7 @@ Module Module1
                                                     ' Each member is removed by its own Invoke. A
                                                     ' failure is caught per member, logged, and the loop
                                                     ' carries on with the next one.
-                                                    b.Invoke("Remove", userde.Path)                          'Remove the user from the group. The 'Remove' method automatically writes the changes back to the directory
+                                                    GroupDE.Invoke("Remove", userde.Path)                          'Remove the user from the group. The 'Remove' method automatically writes the changes back to the directory
                                                     WriteToLog(CurrentMemberUsername & " removed from group " & GroupNames(i) & " successfully", True) 'Write the results to the log and to the console
                                                 ElseIf ActionType = "viewmembers" Then
                                                     Console.WriteLine(CurrentMemberUsername)
@@ -229,9 +229,9 @@ AddRemMsg:
                             ' Finally runs on the normal path, after GoTo, and after an exception,
                             ' so the group entry is released once per iteration whichever way the
                             ' body ended.
-                            If b IsNot Nothing Then
-                                b.Close()
-                                b = Nothing
+                            If GroupDE IsNot Nothing Then
+                                GroupDE.Close()
+                                GroupDE = Nothing
                             End If
                         End Try
                     Next
