@@ -274,15 +274,15 @@ AddRemMsg:
 
         Try
             Dim groupSidBytes As Byte() = CType(GroupDE.Properties("objectSid").Value, Byte())      'Retrieves the SID of the specified group into a byte array 
-            Dim s As New System.Security.Principal.SecurityIdentifier(groupSidBytes, 0)             'Creates a SecurityIdentifier object from the SID of the specified group
+            Dim groupSid As New System.Security.Principal.SecurityIdentifier(groupSidBytes, 0)             'Creates a SecurityIdentifier object from the SID of the specified group
             ' Group SIDs end in the group's relative identifier, and primaryGroupID holds that
             ' same number. For example, a group SID ending in -1105 matches an account whose
             ' primaryGroupID is 1105; the comparison uses only the last dash-separated part of the
             ' string form.
-            Dim sids As String() = s.Value.Split(CChar("-"))                                        'Splits the SID into its individual componenets. For example the last number of any user's SID is the user identifier, therefore a user might have a SID of S-1-5-21-xxxxxxxxx-xxxxxxxxxx-xxxxxxxxxx-1001
+            Dim sidParts As String() = groupSid.Value.Split("-"c)                                        'Splits the SID into its individual componenets. For example the last number of any user's SID is the user identifier, therefore a user might have a SID of S-1-5-21-xxxxxxxxx-xxxxxxxxxx-xxxxxxxxxx-1001
 
             'Now if the last entry of the SID (identified by the index of the last member of the array, SID.length - 1) matches the primaryGroupID of the account, then the specified group is the primary group (the last number of a group that is a primary group of an item is the same number as the primary Group ID for that object)
-            IsPrimaryGroup = (AccountPrimaryGroupID = CInt(sids(sids.Length - 1)))
+            IsPrimaryGroup = (AccountPrimaryGroupID = CInt(sidParts(sidParts.Length - 1)))
         Catch ex As Exception
             ' Any failure here (objectSid missing, not a byte array, or a non-numeric last part)
             ' becomes an ApplicationException. The caller's Catch logs it as an error for that one
