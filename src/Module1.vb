@@ -24,14 +24,12 @@ Module Module1
 
             If ActionType = "add" OrElse ActionType = "remove" Then         'Set parameters for a add or remove action
                 UsernameToAdd = My.Application.CommandLineArgs(1)
-                Dim s2 As String = My.Application.CommandLineArgs(2)
                 ' Names are split only on commas, and spaces around a comma stay part of the name.
                 ' An empty entry from consecutive or trailing commas is still processed as a group
                 ' name.
-                GroupNames = s2.Split(",")
+                GroupNames = My.Application.CommandLineArgs(2).Split(",")
             ElseIf ActionType = "clearall" OrElse ActionType = "viewmembers" Then       'Set parameters for a ClearAll or ViewMembers action
-                Dim s2 As String = My.Application.CommandLineArgs(1)
-                GroupNames = s2.Split(",")
+                GroupNames = My.Application.CommandLineArgs(1).Split(",")
 
                 Console.WriteLine("IMPORTANT NOTE:" & vbNewLine & "Users that have the specified group as their Primary Group will not be included" & vbNewLine & vbNewLine)
 
